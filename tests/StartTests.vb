@@ -1,0 +1,19 @@
+Public Class StartTests
+
+    ''' <summary>Job 1: the form reads the INI, dumps the settings, listens and runs Timer1.</summary>
+    <Fact>
+    Public Sub StartReadsTheIniLogsTheSettingsAndListens()
+        Using rig As New Rig()
+            rig.WriteIni("[scripts]", "Args=%jobnumber% %importfolder%")
+            Dim form = rig.Start()
+            Dim log = rig.Log
+            Assert.Contains("CheckFolder            : " & rig.Folder("Check"), log)
+            Assert.Contains("Args==>                : %jobnumber% " & rig.Folder("Import"), log)
+            Assert.Contains("Checkfolder Process Started.", log)
+            Assert.StartsWith("Listening", form.Label1.Text)
+            Assert.True(form.Timer1.Enabled)
+            Assert.True(form.Visible)
+        End Using
+    End Sub
+
+End Class
