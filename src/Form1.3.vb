@@ -70,7 +70,7 @@ Partial Public Class Form1
             ' CheckFolder is joined to names by plain concatenation throughout, so its value must
             ' end in a path separator. With C:\In\ and the folder C:\In\Job12_Assets, DirName
             ' becomes Job12_Assets and the marker C:\In\Job12_Assets.dir.
-            DirName = Replace(BldFolder, UPdateValues(CheckFolder), "") ' work out the folder name for the CheckFolder.
+            DirName = System.IO.Path.GetFileName(BldFolder) ' work out the folder name for the CheckFolder.
             ' The _COMPLETED and _FAILED folders are never treated as jobs.
             If DirName <> "_COMPLETED" And DirName <> "_FAILED" Then
                 ' An empty hash means no assets were found, and the folder is left alone.
@@ -117,11 +117,11 @@ Partial Public Class Form1
                     ' The zip is renamed to .chk and straight back as a probe. FileReady takes the
                     ' rename result, so an archive that cannot be renamed yet is left for a later
                     ' pass.
-                    FileReady = TryRenameFile(ProcessCheckFile, UPdateValues(CheckFolder) + aFileNAme + ".chk")
+                    FileReady = TryRenameFile(ProcessCheckFile, aFileNAme + ".chk")
                 Else ' if zip
                     DirName = ProcessCheckFile
                     DirName = Replace(DirName, ".dir", "") ' work out the folder name for the CheckFolder.
-                    DirName = Replace(DirName, UPdateValues(CheckFolder), "")
+                    DirName = System.IO.Path.GetFileName(DirName)
                     Application.DoEvents()
                     ' With an empty FolderHash, FileReady stays False and the marker is kept for a
                     ' later pass.
@@ -142,7 +142,7 @@ Partial Public Class Form1
                 End If
                 If FileReady = True Then
                     If My.Computer.FileSystem.FileExists(UPdateValues(CheckFolder) + aFileNAme + ".chk") Then
-                        FileReady = TryRenameFile(UPdateValues(CheckFolder) + aFileNAme + ".chk", ProcessCheckFile)
+                        FileReady = TryRenameFile(UPdateValues(CheckFolder) + aFileNAme + ".chk", aFileNAme)
                     End If
                     aFileNAme = System.IO.Path.GetFileName(ProcessCheckFile)
                     FileName = System.IO.Path.GetFileName(ProcessCheckFile)
@@ -171,8 +171,8 @@ Partial Public Class Form1
                     If cFileExtn <> ".txt" Then
                         ' skip all the .txt output files... we only want folders and zips.
                         FileHasErr = False
-                        ' Nothing in this method sets FoundJobNumber to True. Unless something it
-                        ' calls does, every job fails the job number check below.
+                        ' UPdateValues sets FoundJobNumber once it cuts a valid number out of
+                        ' JobNumber; without that the job fails the job number check below.
                         FoundJobNumber = False
                         FoundAddress = False
                         FoundDesign = False
@@ -229,7 +229,7 @@ Partial Public Class Form1
                             ' cannot queue it again while it builds.
                             DeleteFile(DirFolder & ".dir")
                             DirName = Replace(ProcessCheckFile, ".dir", "") ' work out the folder name for the CheckFolder.
-                            DirName = Replace(DirName, UPdateValues(CheckFolder), "")
+                            DirName = System.IO.Path.GetFileName(DirName)
 
                             DirAssetFolder = DirName
                             ' Both Job12 and Job12_Assets give Job12_Assets for the asset folder
@@ -282,7 +282,9 @@ Partial Public Class Form1
                             ' TotalStartTime covers the whole job, including validation and moves.
                             ' StartTime below covers only the scripts.
                             TotalStartTime = Date.Now
-                            If Len(JobNumber) > 0 Then JobNumber = UPdateValues(JobNumber)
+                            ' UPdateValues cuts the number out of the expanded JobNumber only on a
+                            ' later call with a %-value, so it is called once more for the check below.
+                            If Len(JobNumber) > 0 Then JobNumber = UPdateValues(JobNumber) : UPdateValues(OrigJobNumber)
                             If Len(Address) > 0 Then Address = UPdateValues(Address)
                             If Len(Design) > 0 Then Design = UPdateValues(Design)
                             If Len(Customer) > 0 Then Customer = UPdateValues(Customer)
@@ -417,9 +419,8 @@ Partial Public Class Form1
                                     End If
                                     ' RUN MAIN script file
                                     SetMessage("RUNNING '" + GetFileName(UPdateValues(RunScript)) + "'")
-                                    ' Unlike JobNumber, ScriptArgs has no original copy restored
-                                    ' per job, so it keeps the value returned here.
-                                    ScriptArgs = UPdateValues(ScriptArgs)
+                                    ' ScriptArgs keeps the [scripts] Args setting; each job's script
+                                    ' gets its own expansion of it.
                                     If Len(UPdateValues(WaitForFile)) > 0 And FileHasErr = False Then
                                         FoundTheFile = True
                                         ' resetting the timer.
@@ -432,7 +433,7 @@ Partial Public Class Form1
                                         ' Only code outside this method can set FoundTheFile to
                                         ' False. Without that, and without WaitForFile appearing,
                                         ' the loop below never ends.
-                                        RunApp(UPdateValues(RunScript), ScriptArgs, True)
+                                        RunApp(UPdateValues(RunScript), UPdateValues(ScriptArgs), True)
                                         Do
                                             slowdown(5)
                                             ' A missing status file means a manual cancel.
@@ -457,10 +458,10 @@ Partial Public Class Form1
                                             AddDebug("Renaming the Imported AssetFolder + Datasmith Files Back to Their Original Names.", True)
                                             RenameDirectory(UPdateValues(ImportFolder) + UPdateValues(RenameImport) + "_Assets", DirAssetFolder)
                                             TryRenameFile(UPdateValues(ImportFolder) + UPdateValues(RenameImport) + DataSmithFileExtension, dSmith)
-                                            AddDebug("Modifying File Paths in File '" + UPdateValues(ImportFolder) + UPdateValues(RenameImport) + DataSmithFileExtension + "'", True)
-                                            dSmithText = ReadFile(UPdateValues(ImportFolder) + UPdateValues(RenameImport) + DataSmithFileExtension)
+                                            AddDebug("Modifying File Paths in File '" + UPdateValues(ImportFolder) + dSmith + "'", True)
+                                            dSmithText = ReadFile(UPdateValues(ImportFolder) + dSmith)
                                             dSmithText = Replace(dSmithText, UPdateValues(RenameImport) + "_Assets", DirAssetFolder)
-                                            SaveFile(UPdateValues(ImportFolder) + UPdateValues(RenameImport) + DataSmithFileExtension, dSmithText)
+                                            SaveFile(UPdateValues(ImportFolder) + dSmith, dSmithText)
                                         End If
                                         If SendEmailError Then
                                             AddDebug("ERROR - TERMINATE ACTIONED", True)
@@ -488,7 +489,7 @@ Partial Public Class Form1
                                     Else
                                         If FileHasErr = False Then
                                             AddDebug("RUNNING '" + GetFileName(UPdateValues(RunScript)) + "'", True)
-                                            scriptOutput = scriptOutput + RunFileResult(UPdateValues(RunScript), ScriptArgs, True)
+                                            scriptOutput = scriptOutput + RunFileResult(UPdateValues(RunScript), UPdateValues(ScriptArgs), True)
                                         End If
                                     End If
                                     ' CHECK SCRIPT/FILE OUTPUT FOR KEY TEXT

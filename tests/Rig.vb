@@ -1,6 +1,3 @@
-Imports System.Threading
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' One test's folders, its CheckFolder.ini (written where Form1_Load reads it) and its Form1,
 ''' created and shown as the program's start shows it.
@@ -51,6 +48,25 @@ Friend Class Rig
         File.WriteAllText(IniFile, String.Join(vbCrLf, lines) & vbCrLf)
     End Sub
 
+    ''' <summary>Drops a folder job: Check/name.udatasmith (holding the asset paths) and Check/name_Assets.</summary>
+    Public Sub DropFolder(name As String, Optional assets As Integer = 3)
+        Directory.CreateDirectory(PathOf("Check/" & name & "_Assets"))
+        Dim paths As New List(Of String)
+        For i = 1 To assets
+            File.WriteAllText(PathOf("Check/" & name & "_Assets/m" & i & ".udsmesh"), "mesh " & i)
+            paths.Add(name & "_Assets/m" & i & ".udsmesh")
+        Next
+        File.WriteAllText(PathOf("Check/" & name & ".udatasmith"), String.Join(vbLf, paths))
+    End Sub
+
+    ''' <summary>Writes an executable shell script into the root and gives its path.</summary>
+    Public Function Script(name As String, body As String) As String
+        Dim file = PathOf(name)
+        IO.File.WriteAllText(file, "#!/bin/sh" & vbLf & "cd " & Root & vbLf & body & vbLf)
+        Process.Start("chmod", "+x " & file).WaitForExit()
+        Return file
+    End Function
+
     ''' <summary>Creates and shows Form1, which reads the INI in its Load event.</summary>
     Public Function Start() As Form1
         Form = New Form1()
@@ -78,7 +94,7 @@ Friend Class Rig
             Form.Dispose()
         End If
         Try
-            Directory.Delete(Root, True)
+            If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Root, True)
         Catch
         End Try
     End Sub

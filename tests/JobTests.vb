@@ -1,0 +1,85 @@
+Imports System.IO.Compression
+
+''' <summary>Jobs 2 to 4: a folder drop, a zip drop and failed drops, through Form1's own passes.</summary>
+Public Class JobTests
+
+    Private Shared Function BuildIni(rig As Rig, build As String, ParamArray extra() As String) As String()
+        Return {"[scripts]", "RunScript=" & build, "Args=%jobnumber% %filefoldername%",
+                "[errors]", "ErrorText=BUILD FAILED", "OKText=BUILD OK"}.Concat(extra).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub FolderDropsAreBuiltEachWithItsOwnArgumentsAndDelivered()
+        Using rig As New Rig()
+            Dim pre = rig.Script("pre.sh", "echo pre > pre.txt")
+            Dim build = rig.Script("build.sh", "echo ""$@"" >> args.txt" & vbLf & "echo $1 > Package/package-$1.pak" & vbLf & "echo BUILD OK")
+            rig.WriteIni(BuildIni(rig, build, "[scripts]", "PreRunScript=" & pre, "[start]", "CreatePackageInfoFile=true",
+                                  "[complete]", "MoveFolder=" & rig.Folder("Package"), "MoveToFolder=" & rig.Folder("Delivered"),
+                                  "MoveDataSmithToFolder=" & rig.Folder("Datasmith")))
+            rig.DropFolder("Job_12345_House")
+            rig.DropFolder("Job_777_Barn")
+            rig.Start()
+            Assert.True(rig.RunUntil(Function() Split(rig.ReadText("Daily.log"), vbLf).Length > 2, 90), rig.Log)
+
+            Dim daily = rig.ReadText("Daily.log")
+            Assert.Contains(" , 12345 , OK , ", daily)
+            Assert.Contains(" , 777 , OK , ", daily)
+            Dim args = File.ReadAllLines(rig.PathOf("args.txt"))
+            Assert.Equal({"12345 Job_12345_House_Assets", "777 Job_777_Barn_Assets"}, args.OrderBy(Function(a) a.Length).Reverse())
+            Assert.True(File.Exists(rig.PathOf("pre.txt")))
+            Dim last = Split(args.Last(), " ")(0)
+            Assert.True(File.Exists(rig.PathOf("Delivered/package-" & last & ".pak")))
+            Assert.Contains("JobNumber       : " & last, rig.ReadText("Delivered/Customer.txt"))
+            Dim lastName = Split(args.Last(), " ")(1)
+            Assert.True(File.Exists(rig.PathOf("Datasmith/" & lastName & "/m3.udsmesh")))
+            Assert.True(File.Exists(rig.PathOf("Datasmith/" & lastName.Replace("_Assets", ".udatasmith"))))
+            Assert.True(Directory.Exists(rig.PathOf("Out/Job_12345_House_Assets")))
+            Assert.True(Directory.Exists(rig.PathOf("Out/Job_777_Barn_Assets")))
+            Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Check")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ZipDropIsProbedUnpackedBuiltAndTheZipDelivered()
+        Using rig As New Rig()
+            Dim build = rig.Script("build.sh", "echo BUILD OK")
+            rig.WriteIni(BuildIni(rig, build))
+            rig.DropFolder("Job_777_Barn")
+            Dim staged = rig.PathOf("staged")
+            Directory.Move(rig.PathOf("Check"), staged)
+            Directory.CreateDirectory(rig.PathOf("Check"))
+            ZipFile.CreateFromDirectory(staged, rig.PathOf("Check/Job_777_Barn_Assets.zip"))
+            rig.Start()
+            Assert.True(rig.RunUntil(Function() rig.ReadText("Daily.log").Contains(" , 777 , OK , "), 90), rig.Log)
+
+            Assert.Contains("Job_777_Barn_Assets.zip.chk' - OK", rig.Log)
+            Assert.Contains("UNZIP '", rig.Log)
+            Assert.True(File.Exists(rig.PathOf("Out/Job_777_Barn_Assets/Job_777_Barn_Assets.zip")))
+            Assert.True(File.Exists(rig.PathOf("Import/Job_777_Barn_Assets/m1.udsmesh")))
+            Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Check")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DropsWithoutAJobNumberOrWithErrorTextAreFiledAsFailed()
+        Using rig As New Rig()
+            Dim build = rig.Script("build.sh", "echo building $1" & vbLf & "echo BUILD FAILED")
+            rig.WriteIni(BuildIni(rig, build))
+            rig.DropFolder("Job_ABC_House")
+            rig.DropFolder("Job_555_Shed")
+            rig.Start()
+            Assert.True(rig.RunUntil(Function() Split(rig.ReadText("Daily.log"), vbLf).Length > 2, 90), rig.Log)
+
+            Dim daily = rig.ReadText("Daily.log")
+            Assert.Contains(" , ABC , FAILED , ", daily)
+            Assert.Contains(" , 555 , FAILED , ", daily)
+            Assert.Contains("Missing a valid JobNumber 'ABC'", rig.ReadText("Failed/Job_ABC_House_Assets/FAILED.txt"))
+            Assert.True(File.Exists(rig.PathOf("Failed/Job_ABC_House_Assets/Job_ABC_House_Assets/m1.udsmesh")))
+            Assert.True(File.Exists(rig.PathOf("Failed/Job_ABC_House_Assets/Job_ABC_House.udatasmith")))
+            Assert.Contains("ErrorText 'BUILD FAILED' Error was Found", rig.ReadText("Failed/Job_555_Shed_Assets/FAILED.txt"))
+            Assert.DoesNotContain("building ABC", rig.Log)
+            Assert.Empty(Directory.GetDirectories(rig.PathOf("Out")))
+        End Using
+    End Sub
+
+End Class
