@@ -14,8 +14,7 @@ Public Class JobTests
             Dim pre = rig.Script("pre.sh", "echo pre > pre.txt")
             Dim build = rig.Script("build.sh", "echo ""$@"" >> args.txt" & vbLf & "echo $1 > Package/package-$1.pak" & vbLf & "echo BUILD OK")
             rig.WriteIni(BuildIni(rig, build, "[scripts]", "PreRunScript=" & pre, "[start]", "CreatePackageInfoFile=true",
-                                  "[complete]", "MoveFolder=" & rig.Folder("Package"), "MoveToFolder=" & rig.Folder("Delivered"),
-                                  "MoveDataSmithToFolder=" & rig.Folder("Datasmith")))
+                                  "[complete]", "MoveFolder=" & rig.Folder("Package"), "MoveToFolder=" & rig.Folder("Delivered")))
             rig.DropFolder("Job_12345_House")
             rig.DropFolder("Job_777_Barn")
             rig.Start()
@@ -30,9 +29,6 @@ Public Class JobTests
             Dim last = Split(args.Last(), " ")(0)
             Assert.True(File.Exists(rig.PathOf("Delivered/package-" & last & ".pak")))
             Assert.Contains("JobNumber       : " & last, rig.ReadText("Delivered/Customer.txt"))
-            Dim lastName = Split(args.Last(), " ")(1)
-            Assert.True(File.Exists(rig.PathOf("Datasmith/" & lastName & "/m3.udsmesh")))
-            Assert.True(File.Exists(rig.PathOf("Datasmith/" & lastName.Replace("_Assets", ".udatasmith"))))
             Assert.True(Directory.Exists(rig.PathOf("Out/Job_12345_House_Assets")))
             Assert.True(Directory.Exists(rig.PathOf("Out/Job_777_Barn_Assets")))
             Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Check")))

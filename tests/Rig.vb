@@ -6,6 +6,7 @@ Friend Class Rig
     Implements IDisposable
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "cf-" & Guid.NewGuid().ToString("N"))
+    Public Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
     Public ReadOnly IniFile As String = Path.Combine(CheckFolder.My.MyProject.Application.Info.DirectoryPath, "CheckFolder.ini")
     Public Form As Form1
 
