@@ -153,7 +153,7 @@ Partial Public Class Form1
 				End If
 				If CleanLogFiles And CleanDays > 0 Then
 					If Len(UPdateValues(SavedFolder)) > 0 Then
-						For Each logFile As String In My.Computer.FileSystem.GetFiles(CStr(UPdateValues(SavedFolder)), FileIO.SearchOption.SearchTopLevelOnly, FileName)
+						For Each logFile As String In My.Computer.FileSystem.GetFiles(CStr(UPdateValues(SavedFolder)), FileIO.SearchOption.SearchTopLevelOnly, "*.log")
 							created = File.GetCreationTime(logFile)
 							If DateDiff("d", created, today) > CleanDays Then
 								DeleteFile(logFile)
@@ -190,16 +190,24 @@ Partial Public Class Form1
 			For index = 1 To CInt(LogFileTimeCount)
 				If My.Computer.FileSystem.FileExists(LogFileTime(index)) Then
 					content = CStr(ReadFile(LogFileTime(index)))
+					' LogFileTimeStart and LogFileTimeStop are patterns; their first matches in the
+					' log are its start and stop times.
 					If Len(LogFileTimeStart(index)) > 0 Then
-						found = pattern.Match(LogFileTimeStart(index)).ToString()
+						pattern = New Regex(LogFileTimeStart(index))
+						found = pattern.Match(content).ToString()
 						If Len(found) > 0 Then
+							startTime = CDate(found)
 						End If
 					End If
 					If Len(LogFileTimeStop(index)) > 0 Then
-						found = pattern.Match(LogFileTimeStop(index)).ToString()
+						pattern = New Regex(LogFileTimeStop(index))
+						found = pattern.Match(content).ToString()
 						If Len(found) > 0 Then
+							stopTime = CDate(found)
 						End If
 					End If
+					calcLogFile = DateDiff("n", startTime, stopTime)
+					AddDebug(" Log File Time '" & LogFileTime(index) & "' : " & calcLogFile & " Mins.", True)
 				End If
 			Next
 		End If

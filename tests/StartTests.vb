@@ -13,6 +13,7 @@ Public Class StartTests
             Assert.StartsWith("Listening", form.Label1.Text)
             Assert.True(form.Timer1.Enabled)
             Assert.True(form.Visible)
+            Assert.Equal("Just Listening..", form.ToolTip1.GetToolTip(form.Label1))
         End Using
     End Sub
 
