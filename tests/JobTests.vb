@@ -3,7 +3,7 @@ Imports System.IO.Compression
 ''' <summary>Jobs 2 to 4: a folder drop, a zip drop and failed drops, through Form1's own passes.</summary>
 Public Class JobTests
 
-    Private Shared Function BuildIni(rig As Rig, build As String, ParamArray extra() As String) As String()
+    Private Shared Function BuildIni(build As String, ParamArray extra() As String) As String()
         Return {"[scripts]", "RunScript=" & build, "Args=%jobnumber% %filefoldername%",
                 "[errors]", "ErrorText=BUILD FAILED", "OKText=BUILD OK"}.Concat(extra).ToArray()
     End Function
@@ -13,7 +13,7 @@ Public Class JobTests
         Using rig As New Rig()
             Dim pre = rig.Script("pre.sh", "echo pre > pre.txt")
             Dim build = rig.Script("build.sh", "echo ""$@"" >> args.txt" & vbLf & "echo $1 > Package/package-$1.pak" & vbLf & "echo BUILD OK")
-            rig.WriteIni(BuildIni(rig, build, "[scripts]", "PreRunScript=" & pre, "[start]", "CreatePackageInfoFile=true",
+            rig.WriteIni(BuildIni(build, "[scripts]", "PreRunScript=" & pre, "[start]", "CreatePackageInfoFile=true",
                                   "[complete]", "MoveFolder=" & rig.Folder("Package"), "MoveToFolder=" & rig.Folder("Delivered")))
             rig.DropFolder("Job_12345_House")
             rig.DropFolder("Job_777_Barn")
@@ -39,7 +39,7 @@ Public Class JobTests
     Public Sub ZipDropIsProbedUnpackedBuiltAndTheZipDelivered()
         Using rig As New Rig()
             Dim build = rig.Script("build.sh", "echo BUILD OK")
-            rig.WriteIni(BuildIni(rig, build))
+            rig.WriteIni(BuildIni(build))
             rig.DropFolder("Job_777_Barn")
             Dim staged = rig.PathOf("staged")
             Directory.Move(rig.PathOf("Check"), staged)
@@ -60,7 +60,7 @@ Public Class JobTests
     Public Sub DropsWithoutAJobNumberOrWithErrorTextAreFiledAsFailed()
         Using rig As New Rig()
             Dim build = rig.Script("build.sh", "echo building $1" & vbLf & "echo BUILD FAILED")
-            rig.WriteIni(BuildIni(rig, build))
+            rig.WriteIni(BuildIni(build))
             rig.DropFolder("Job_ABC_House")
             rig.DropFolder("Job_555_Shed")
             rig.Start()

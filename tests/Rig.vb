@@ -95,7 +95,7 @@ Friend Class Rig
             Form.Dispose()
         End If
         Try
-            If Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Root, True)
+            Directory.Delete(Root, True)
         Catch
         End Try
     End Sub
