@@ -27,9 +27,9 @@ Partial Public Class Form1
         Dim autoText As String = ""
 
 
-        ' The "_Total" instance of "Processor Information" gives the load summed across all
+        ' The "_Total" instance of "Processor" gives the load summed across all
         ' processors, not the load of one core.
-        myCounter.CategoryName = "Processor Information"
+        myCounter.CategoryName = "Processor"
         myCounter.CounterName = "% Processor Time"
         myCounter.InstanceName = "_Total"
 

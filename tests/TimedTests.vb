@@ -71,13 +71,18 @@ Public Class TimedTests
     End Sub
 
     <Fact>
-    Public Sub Timer4ShowsTheCpuReading()
-        Using rig As New Rig()
-            rig.WriteIni()
-            Dim form = rig.Start()
-            form.LabelCPU.Text = ""
-            Assert.True(rig.RunUntil(Function() Regex.IsMatch(form.LabelCPU.Text, "^\d+%$"), 10), form.LabelCPU.Text)
-        End Using
+    Public Sub Timer4ShowsTheCpuReadingOfABusyMachine()
+        Dim busy = Process.Start("sh", "-c ""while :; do :; done""")
+        Try
+            Using rig As New Rig()
+                rig.WriteIni()
+                Dim form = rig.Start()
+                form.LabelCPU.Text = ""
+                Assert.True(rig.RunUntil(Function() Regex.IsMatch(form.LabelCPU.Text, "^[1-9]\d*%$"), 15), form.LabelCPU.Text)
+            End Using
+        Finally
+            busy.Kill()
+        End Try
     End Sub
 
     <Fact>
