@@ -152,7 +152,7 @@ Partial Public Class Form1
 					End If
 				End If
 				If CleanLogFiles And CleanDays > 0 Then
-					If Len(UPdateValues(SavedFolder)) > 0 Then
+					If Len(UPdateValues(SavedFolder)) > 0 And My.Computer.FileSystem.DirectoryExists(CStr(UPdateValues(SavedFolder))) Then
 						For Each logFile As String In My.Computer.FileSystem.GetFiles(CStr(UPdateValues(SavedFolder)), FileIO.SearchOption.SearchTopLevelOnly, "*.log")
 							created = File.GetCreationTime(logFile)
 							If DateDiff("d", created, today) > CleanDays Then

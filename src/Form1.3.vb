@@ -81,8 +81,9 @@ Partial Public Class Form1
                     If My.Computer.FileSystem.FileExists(UPdateValues(CheckFolder) + DirName + ".dir") = False Then
                         CheckFileName = UPdateValues(CheckFolder) + DirName + ".dir"
                         ' The marker holds the folder hash. Exit For limits a pass to one new
-                        ' marker and leaves FolderHash holding this folder's hash.
+                        ' marker, and the emptied FolderHash leaves every marker for a later pass.
                         CreateNewTextFile(CheckFileName, FolderHash)
+                        FolderHash = ""
                         Exit For
                     End If
                 End If
@@ -126,11 +127,11 @@ Partial Public Class Form1
                     ' With an empty FolderHash, FileReady stays False and the marker is kept for a
                     ' later pass.
                     If Len(FolderHash) > 0 Then
-                        ' The comparison uses the FolderHash field left by the scan above, not the
-                        ' hash written into the marker. On a mismatch the marker is deleted, so a
+                        ' The folder's current hash is compared with the one written into the
+                        ' marker on an earlier pass. On a mismatch the marker is deleted, so a
                         ' later scan re-marks the folder with its current hash, and the job only
                         ' starts once the hashes agree.
-                        If CheckForAssets(DirName) = FolderHash Then
+                        If CheckForAssets(DirName) = ReadFile(ProcessCheckFile) Then
                             AddDebug(" INFO - Folder Hash values Match - OK", True)
                             FileReady = True
                         Else
@@ -192,6 +193,8 @@ Partial Public Class Form1
                         FoundDsmith = False
                         FolderSize = 0
                         AssetFolderSize = 0
+                        filecount = 0
+                        MovedSuccessfully = True
                         CurrentTxtFile = ""
                         scriptOutput = ""
                         ' Check for Drive Space available
@@ -400,9 +403,14 @@ Partial Public Class Form1
                                     SaveFile(UPdateValues(ImportFolder) + UPdateValues(RenameImport) + DataSmithFileExtension, dSmithText)
                                 End If
 
-                                ' Everything after this, including the failure note, daily log and
-                                ' clean-up, runs only when the RunScript file exists.
-                                If My.Computer.FileSystem.FileExists(UPdateValues(RunScript)) Then
+                                ' A missing RunScript file fails the job, which then skips the scripts
+                                ' and still gets its failure note, daily log and clean-up below.
+                                If My.Computer.FileSystem.FileExists(UPdateValues(RunScript)) = False Then
+                                    AddDebug(" ERROR - Can't Find RunScript '" + UPdateValues(RunScript) + "' - FAILED", True)
+                                    ErrMsg = "Missing RunScript '" + UPdateValues(RunScript) + "'"
+                                    FileHasErr = True
+                                End If
+                                If FileHasErr Or My.Computer.FileSystem.FileExists(UPdateValues(RunScript)) Then
                                     StartTime = Date.Now
                                     ' Clean the Precleanfolder before stuffing it up.
                                     AddDebug("Deleting and Recreating PreCleanFolder.", True)
@@ -621,8 +629,8 @@ Partial Public Class Form1
                                         AddDebug("BUILD - OK", True)
                                         StopTime = Date.Now
                                         ' DateDiff with "n" counts minute boundaries crossed, so
-                                        ' 10:00:59 to 10:01:01 gives 1. calctime is set here only
-                                        ' on a good build, and the daily log reads it below.
+                                        ' 10:00:59 to 10:01:01 gives 1. The daily log reads
+                                        ' calctime below; a failed build sets it further down.
                                         calctime = DateDiff("n", StartTime, StopTime).ToString
                                         ' JobTime is used as a ring of 5,000 slots from index 1,
                                         ' so its upper bound must be at least 5000. After job
@@ -762,7 +770,9 @@ Partial Public Class Form1
                                                     FileHasErr = True
                                                 Else
                                                     MoveDirectory(UPdateValues(MoveFolder), UPdateValues(MoveToFolder))
-                                                    If My.Computer.FileSystem.DirectoryExists(UPdateValues(MoveToFolder)) = False Then
+                                                    ' The destination was created above, so a move that
+                                                    ' failed shows as the package folder still there.
+                                                    If My.Computer.FileSystem.DirectoryExists(UPdateValues(MoveToFolder)) = False Or My.Computer.FileSystem.DirectoryExists(UPdateValues(MoveFolder)) Then
                                                         AddDebug(" ERROR - Could Not Move Folder to iHub. '" + UPdateValues(MoveToFolder) + "' Could Not Be Created", True)
                                                         ErrMsg = "Could Not Move Folder to iHub. '" + UPdateValues(MoveToFolder) + "' could not be created"
                                                         FileHasErr = True
@@ -831,6 +841,7 @@ Partial Public Class Form1
                                     Else
                                         DisplayMessage("BUILD - FAILED")
                                         AddDebug("ERROR - BUILD FAILED", True)
+                                        calctime = DateDiff("n", StartTime, Date.Now).ToString
                                         ' The failed folder is recreated empty. The original zip
                                         ' is kept in preference to the loose assets when it is
                                         ' still in the build folder.
@@ -856,9 +867,8 @@ Partial Public Class Form1
                                         ' well.
                                         FileHasErr = True ' FORCE a fail.
                                     End If
-                                    ' And binds tighter than Or, so this reads FileHasErr Or
-                                    ' (SendEmailError And FailedFolder set).
-                                    If FileHasErr Or SendEmailError And Len(UPdateValues(FailedFolder)) > 0 Then
+                                    ' The failure note needs a FailedFolder to go in.
+                                    If (FileHasErr Or SendEmailError) And Len(UPdateValues(FailedFolder)) > 0 Then
                                         If My.Computer.FileSystem.DirectoryExists(UPdateValues(FailedFolder) + OutJobName) = False Then CreateDirectory((UPdateValues(FailedFolder) + OutJobName))
                                         FailedFileName = UPdateValues(FailedFolder) + OutJobName + "\FAILED.txt"
                                         txtmsg = ""

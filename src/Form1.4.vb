@@ -140,6 +140,7 @@ Partial Public Class Form1
                         ' RunAgain still True are deleted as well.
                         If Not My.Computer.FileSystem.FileExists(NewPath + "\" + strMarker) Then
                             If CurrentTxtFile <> NewPath + "\" + strMarker Then
+                                StartNumber = MaxRetry
                                 Do
                                     Err.Clear()
                                     My.Computer.FileSystem.RenameFile(CurrentTxtFile, strMarker)
@@ -255,7 +256,7 @@ Partial Public Class Form1
                 End If
                 RetriesLeft = RetriesLeft - 1
             Loop Until RetriesLeft = 0 Or Err.Number = 0
-            If RetriesLeft > 0 Then
+            If Err.Number = 0 Then
                 Err.Clear()
                 ' GetBytes never returns the byte-order mark, so the file is written as UTF-8
                 ' without one despite the True argument.
@@ -431,7 +432,7 @@ Partial Public Class Form1
                     End If
                     RetriesLeft = RetriesLeft - 1
                 Loop Until Err.Number = 0 Or RetriesLeft = 0
-                If My.Computer.FileSystem.FileExists(newFolderName + FileName) Then
+                If My.Computer.FileSystem.FileExists(newFolderName + FileName) And Not My.Computer.FileSystem.FileExists(strFileName) Then
                     AddDebug(" MOVE File '" + strFileName + "' TO Folder '" + newFolderName + FileName + "' - OK", True)
                 Else
                     AddDebug(" MOVE File '" + strFileName + "' TO Folder '" + newFolderName + FileName + "' - FAILED", True)
@@ -492,7 +493,7 @@ Partial Public Class Form1
                     End If
                     RetriesLeft = RetriesLeft - 1
                 Loop Until Err.Number = 0 Or RetriesLeft = 0
-                If My.Computer.FileSystem.FileExists(newFolderName + FileName) Then
+                If My.Computer.FileSystem.FileExists(newFolderName + FileName) And Err.Number = 0 Then
                     AddDebug(" COPY File '" + UPdateValues(strFileName) + "' to Folder '" + newFolderName + "' - OK", True)
                 Else
                     AddDebug(" COPY File '" + UPdateValues(strFileName) + "' to Folder '" + newFolderName + "' - FAILED", True)

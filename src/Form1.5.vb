@@ -237,7 +237,7 @@ Partial Public Class Form1
                     AddDebug(" INFO - COPY Directory '" & strFolderName & "' : This FROM Folder Does Not Exist.", True)
                 End If
                 If My.Computer.FileSystem.DirectoryExists(newFolderName) Then
-                    AddDebug(" INFO - COPY Directory '" & strFolderName & "' : This TO Folder Already Exists.", True)
+                    AddDebug(" INFO - COPY Directory '" & newFolderName & "' : This TO Folder Already Exists.", True)
                 End If
             End If
         End If

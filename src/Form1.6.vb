@@ -196,7 +196,7 @@ Partial Public Class Form1
             ScriptArgs = setargs(ScriptArgs, "%jobnumber%", JobNumber)
             ScriptArgs = setargs(ScriptArgs, "%design%", Design)
             ScriptArgs = setargs(ScriptArgs, "%address%", Address)
-            ScriptArgs = setargs(ScriptArgs, "%design%", Design)
+            ScriptArgs = setargs(ScriptArgs, "%customer%", Customer)
 
             ScriptArgs = setargs(ScriptArgs, "%dsmith%", dSmith)
 
@@ -256,7 +256,7 @@ Partial Public Class Form1
                     FileName = "cscript.exe "
                 End If
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo " & Arguments
+                    Arguments = "//NoLogo " & Chr(34) & Prune(Arguments, Chr(34)) & Chr(34) & " " & limit
                 End If
 
                 p = True

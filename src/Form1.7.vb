@@ -28,7 +28,7 @@ Partial Public Class Form1
                FileName = "cscript.exe"
             End If
             If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-               Arguments = "//NoLogo " & Arguments
+               Arguments = "//NoLogo " & """" & Prune(Arguments, """") & """" & " " & PS1Store
             End If
             usePS1 = True
          ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And Not InStr(LCase(FileName), "cmd.exe") <> 0 Then
@@ -204,7 +204,7 @@ Partial Public Class Form1
                   If Len(PruneEither) > 2 Then
                      PruneEither = Mid(PruneEither, 2, Len(PruneEither))
                   Else
-                     PruneEither = ""
+                     PruneEither = Mid(PruneEither, 2, 1)
                   End If
                End If
                If Mid(PruneEither, Len(PruneEither), 1) = S Then

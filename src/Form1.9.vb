@@ -391,7 +391,7 @@ Partial Public Class Form1
                                           ' The loop bodies run on several threads at once, so the
                                           ' shared totals are only changed through
                                           ' Interlocked.Add.
-                                          Interlocked.Add(size, size2)
+                                          If Len(ExcludeExtension) = 0 Or fi.Extension <> ExcludeExtension Then Interlocked.Add(size, size2)
                                       End Sub)
         If recurse Then
             Dim dirs As String() = IO.Directory.GetDirectories(path)
@@ -452,7 +452,7 @@ Partial Public Class Form1
                     Application.DoEvents()            ' Wait 1 second
                     lngTmp = lngTmp + 1
                 Loop Until My.Computer.FileSystem.DirectoryExists(strRootDirectory & newFolder) = True Or lngTmp >= TimeOut
-                If lngTmp < TimeOut Then
+                If lngTmp < TimeOut Or My.Computer.FileSystem.DirectoryExists(strRootDirectory & newFolder) = True Then
                     If My.Computer.FileSystem.DirectoryExists(strRootDirectory & newFolder) = True Then
                         AddDebug(" RENAME Directory FROM '" & strRootDirectory & strFolderName & "' TO '" & strRootDirectory & newFolder & "' - OK", True)
                         ReturnValue = True
@@ -502,7 +502,7 @@ Partial Public Class Form1
                     Application.DoEvents()            ' Wait 1 second
                     lngtmp = lngtmp + 1
                 Loop Until My.Computer.FileSystem.FileExists(strDir & newFile) = True Or lngtmp >= TimeOut
-                If lngtmp < TimeOut Then
+                If lngtmp < TimeOut Or My.Computer.FileSystem.FileExists(strDir & newFile) = True Then
                     If My.Computer.FileSystem.FileExists(strDir & newFile) = True Then
                         AddDebug(" RENAME File FROM '" & existingFile & "' TO '" & strDir & newFile & "' - OK", True)
                     Else
@@ -516,9 +516,8 @@ Partial Public Class Form1
             Else
                 AddDebug(" INFO - RENAME File TO '" & strDir & newFile & "' Already Exists!", True)
             End If
-            ' True whenever the counter stayed below TimeOut, which includes the case where the
-            ' target already existed and no rename was tried.
-            If lngtmp < TimeOut Then ReturnValue = True
+            ' True only when the file now goes by the new name.
+            If My.Computer.FileSystem.FileExists(strDir & newFile) And Not My.Computer.FileSystem.FileExists(existingFile) Then ReturnValue = True
         Else
             AddDebug(" INFO - RENAME File FROM '" & existingFile & "' : File Does Not Exist!", True)
         End If

@@ -57,7 +57,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub DropsWithoutAJobNumberOrWithErrorTextAreFiledAsFailed()
+    Public Sub AFolderThatGrowsAfterItIsMarkedIsBuiltOnceItsHashHolds()
+        Using rig As New Rig()
+            rig.WriteIni(BuildIni(rig.Script("build.sh", "echo BUILD OK")))
+            rig.DropFolder("Job_12345_House")
+            rig.Start()
+            Assert.True(rig.RunUntil(Function() File.Exists(rig.PathOf("Check/Job_12345_House_Assets.dir")) Or rig.ReadText("Daily.log") <> "", 30), rig.Log)
+            File.WriteAllText(rig.PathOf("Check/Job_12345_House_Assets/m4.udsmesh"), "mesh 4")
+            Assert.True(rig.RunUntil(Function() rig.ReadText("Daily.log") <> "", 60), rig.Log)
+
+            Assert.Contains(" , 12345 , OK , ", rig.ReadText("Daily.log"))
+            Assert.EndsWith(" , 4" & vbCrLf, rig.ReadText("Daily.log"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DropsWithoutAJobNumberWithErrorTextOrWithoutTheirScriptAreFiledAsFailed()
         Using rig As New Rig()
             Dim build = rig.Script("build.sh", "echo building $1" & vbLf & "echo BUILD FAILED")
             rig.WriteIni(BuildIni(build))
@@ -75,6 +90,14 @@ Public Class JobTests
             Assert.Contains("ErrorText 'BUILD FAILED' Error was Found", rig.ReadText("Failed/Job_555_Shed_Assets/FAILED.txt"))
             Assert.DoesNotContain("building ABC", rig.Log)
             Assert.Empty(Directory.GetDirectories(rig.PathOf("Out")))
+
+            rig.WriteIni(BuildIni(rig.PathOf("missing.sh")))
+            rig.DropFolder("Job_888_Hut")
+            Assert.True(rig.RunUntil(Function() rig.ReadText("Daily.log").Contains(" , 888 , FAILED , "), 60), rig.Log)
+            Assert.Contains("Missing RunScript '" & rig.PathOf("missing.sh") & "'", rig.ReadText("Failed/Job_888_Hut_Assets/FAILED.txt"))
+            Assert.True(File.Exists(rig.PathOf("Failed/Job_888_Hut_Assets/Job_888_Hut_Assets/m1.udsmesh")))
+            Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Check")))
+            Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Build")))
         End Using
     End Sub
 

@@ -36,6 +36,25 @@ Public Class RulesTests
                              form.UPdateValues("%jobnumber%|%address%|%design%|%importfolder%|%nosuch%|"))
                 Assert.Equal("no placeholders", form.UPdateValues("no placeholders"))
             End Using
+            Using form = FormReading(rig, "[start]", "Design=Job_4711_A", "DesignREGEX=\d+", "DesignREGEXPos=2",
+                                     "Customer=Job_4711_Acme_Ltd", "CustomerREGEX=\d+", "CustomerREGEXPos=2")
+                Assert.Equal("A|AcmeLtd", form.UPdateValues("%design%|%customer%"))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMoveOrRenameOntoAnExistingFileIsNotReportedAsDone()
+        Using rig As New Rig()
+            Using form = FormReading(rig, "[logs]", "LogFile=" & rig.PathOf("CheckFolder.log"))
+                File.WriteAllText(rig.PathOf("Check/a.zip"), "new")
+                File.WriteAllText(rig.PathOf("Check/a.zip.chk"), "old")
+                File.WriteAllText(rig.PathOf("Build/a.zip"), "old")
+                Assert.False(form.TryRenameFile(rig.Folder("Check") & "a.zip", "a.zip.chk"))
+                form.MoveFiletoFolder(rig.Folder("Check") & "a.zip", rig.Folder("Build"))
+                Assert.Contains("a.zip' - FAILED", rig.Log)
+                Assert.DoesNotContain("a.zip' - OK", rig.Log)
+            End Using
         End Using
     End Sub
 

@@ -118,4 +118,23 @@ Public Class StandInTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AVbsScriptRunsThroughCscriptWithItsQuotedPathAndArguments()
+        Dim path = Environment.GetEnvironmentVariable("PATH")
+        Using rig As New Rig()
+            Environment.SetEnvironmentVariable("PATH", rig.Root & ":" & path)
+            Try
+                ' The test's own cscript.exe prints the arguments it gets, one a line.
+                rig.Script("cscript.exe", "printf '%s\n' ""$@""")
+                Dim vbs = rig.PathOf("my build.vbs")
+                File.WriteAllText(vbs, "")
+                Using form As New Form1()
+                    Assert.Equal(String.Join(vbCrLf, {"//NoLogo", vbs, "12345", "House"}), form.RunFileResult(vbs, "12345 House", False))
+                End Using
+            Finally
+                Environment.SetEnvironmentVariable("PATH", path)
+            End Try
+        End Using
+    End Sub
+
 End Class
