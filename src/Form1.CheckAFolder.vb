@@ -10,7 +10,7 @@ Partial Public Class Form1
 
         Dim CheckFileName As String = ""
         Dim FailedFileName As String = ""
-        Dim hText As String = ""
+        Dim BuildMarkerFile As String = ""
         Dim GoodBuild As Boolean = True
         Dim ErrMsg As String = ""
         Dim scriptOutput As String = ""
@@ -103,13 +103,13 @@ Partial Public Class Form1
             If cFileExtn = ".dir" Or cFileExtn = ".zip" Then
                 ProcessFile = My.Computer.FileSystem.GetName(ProcessCheckFile)
                 ProcessFile = StripFromString(ProcessFile, UPdateValues(StripFromFolderName) + "," + DataSmithFileExtension + ",.dir,.txt,_") ' STRIP all unnwanted Text off the filename.
-                ' hText is the in-progress marker in the build folder. While it exists the job is
+                ' BuildMarkerFile is the in-progress marker in the build folder. While it exists the job is
                 ' not started again, and the final clean-up deletes it. Replacing .txt before
                 ' appending it leaves exactly one .txt suffix.
-                hText = UPdateValues(BuildFolder) + ProcessFile
-                hText = Replace(hText, ".dir", "")
-                hText = Replace(hText, DataSmithFileExtension, "")
-                hText = Replace(hText, ".txt", "") & ".txt"
+                BuildMarkerFile = UPdateValues(BuildFolder) + ProcessFile
+                BuildMarkerFile = Replace(BuildMarkerFile, ".dir", "")
+                BuildMarkerFile = Replace(BuildMarkerFile, DataSmithFileExtension, "")
+                BuildMarkerFile = Replace(BuildMarkerFile, ".txt", "") & ".txt"
                 aFileNAme = System.IO.Path.GetFileName(ProcessCheckFile)
                 ' Only the last 44 characters are shown, keeping the end of a long name visible.
                 DisplayMessage("INSPECTING '" & Strings.Right(ProcessFile, 44) & "'")
@@ -222,7 +222,7 @@ Partial Public Class Form1
                         End If
                         ' Skipped when the build-folder marker already exists or low disk space
                         ' blocked the job.
-                        If My.Computer.FileSystem.FileExists(hText) = False And SendEmailError = False Then
+                        If My.Computer.FileSystem.FileExists(BuildMarkerFile) = False And SendEmailError = False Then
                             AddDebug(LineStars, True)
                             AddDebug(LineStarsText("DATASMITH Import Files Found '" & FileFolderName & "'"), True)
                             AddDebug(LineStars, True)
@@ -384,8 +384,8 @@ Partial Public Class Form1
                                 CurrentTxtFile = CheckFileName
                                 CreateNewTextFile(CheckFileName, "Building " + UPdateValues(ProjectName) + " Project. Please Wait.... (10 mins)")
                                 ' Two markers now exist: the status file in the check folder and
-                                ' hText in the build folder.
-                                CreateNewTextFile(hText, "Building " + UPdateValues(ProjectName) + " Project for " + UPdateValues(JobNumber))
+                                ' BuildMarkerFile in the build folder.
+                                CreateNewTextFile(BuildMarkerFile, "Building " + UPdateValues(ProjectName) + " Project for " + UPdateValues(JobNumber))
 
                                 ' The asset folder and Datasmith file get short names, and every
                                 ' occurrence of the old folder name inside the Datasmith file is
@@ -501,7 +501,7 @@ Partial Public Class Form1
                                         End If
                                     End If
                                     ' CHECK SCRIPT/FILE OUTPUT FOR KEY TEXT
-                                    If Len(UPdateValues(CheckErrors)) > 0 And FileHasErr = False And SendEmailError = False Then
+                                    If Len(UPdateValues(ErrorText)) > 0 And FileHasErr = False And SendEmailError = False Then
                                         ' When the scripts produced no output, the configured
                                         ' error file is checked instead.
                                         If Len(scriptOutput) = 0 Then
@@ -510,12 +510,12 @@ Partial Public Class Form1
                                         End If
                                         If Len(scriptOutput) > 0 Then
                                             ' This match ignores case.
-                                            If InStr(LCase(scriptOutput), LCase(UPdateValues(CheckErrors))) > 0 Then
+                                            If InStr(LCase(scriptOutput), LCase(UPdateValues(ErrorText))) > 0 Then
                                                 'Error has been found.
                                                 GoodBuild = False
                                                 FileHasErr = True
-                                                AddDebug(" ERROR '" + UPdateValues(CheckErrors) + "' ErrorText found in Error File Or Script Output", True)
-                                                ErrMsg = "ErrorText '" + UPdateValues(CheckErrors) + "' Error was Found in Error File Or Script Output"
+                                                AddDebug(" ERROR '" + UPdateValues(ErrorText) + "' ErrorText found in Error File Or Script Output", True)
+                                                ErrMsg = "ErrorText '" + UPdateValues(ErrorText) + "' Error was Found in Error File Or Script Output"
                                             End If
                                             ' OK text only sets GoodBuild. It never clears
                                             ' FileHasErr, so it cannot rescue a build where the
@@ -890,7 +890,7 @@ Partial Public Class Form1
                                         AppendToTextFile(UPdateValues(AppendDailyLog), (Format(Now(), "dd-MM-yyyy") + " , " + Format(Now(), "HH:mm:ss ") + " , " + calctime + " , " + UPdateValues(JobNumber) + " , " + GoodBad + " , " + Replace(Prune(PersonName, """"), "EXAMPLEDOMAIN\", "") + " , " + FormatToHumanReadableFileSize(FolderSize) + " , " + CStr(filecount) + vbNewLine))
                                     End If
                                     AddDebug("Cleaning up any leftover Files and Folders.", True)
-                                    ' Deleting hText and the status file releases the job name so
+                                    ' Deleting BuildMarkerFile and the status file releases the job name so
                                     ' the same folder can be submitted again.
                                     DeleteFile(UPdateValues(BuildFolder) + UPdateValues(UnZippedFolder) + ".zip")
                                     DeleteFile(UPdateValues(BuildFolder) + UPdateValues(UnZippedFolder) + ".dir")
@@ -899,7 +899,7 @@ Partial Public Class Form1
                                     If Len(BuildFolderName) > 0 Then DeleteDirectory(UPdateValues(BuildFolder) + UPdateValues(BuildFolderName))
                                     If Len(dSmith) > 0 Then DeleteFile(UPdateValues(BuildFolder) + dSmith)
                                     If Len(DirAssetFolder) > 0 Then DeleteDirectory(UPdateValues(BuildFolder) + DirAssetFolder)
-                                    DeleteFile(hText)
+                                    DeleteFile(BuildMarkerFile)
                                     DeleteFile(CheckFileName)
                                     DeleteFile(CurrentTxtFile)
 

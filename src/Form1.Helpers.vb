@@ -158,7 +158,7 @@ Partial Public Class Form1
 
     Private Function CPUUsage() As Single
         Dim theCpuUsage As Single
-        theCpuUsage = myCounter.NextValue()
+        theCpuUsage = cpuCounter.NextValue()
         Return theCpuUsage
     End Function
 

@@ -21,17 +21,17 @@ Partial Public Class Form1
         ToolTip1.SetToolTip(LabelGPU2, "GPU-2 Usage")
         ToolTip1.SetToolTip(LabelGPU3, "GPU-3 Usage")
         ToolTip1.SetToolTip(LabelGPU4, "GPU-4 Usage")
-        Dim ret As String = ""
-        Dim reti As Integer = 0
-        Dim retitext As String = "AM"
+        Dim probeOutput As String = ""
+        Dim index As Integer = 0
+        Dim amPm As String = "AM"
         Dim autoText As String = ""
 
 
         ' The "_Total" instance of "Processor" gives the load summed across all
         ' processors, not the load of one core.
-        myCounter.CategoryName = "Processor"
-        myCounter.CounterName = "% Processor Time"
-        myCounter.InstanceName = "_Total"
+        cpuCounter.CategoryName = "Processor"
+        cpuCounter.CounterName = "% Processor Time"
+        cpuCounter.InstanceName = "_Total"
 
         ' The settings file is always CheckFolder.ini in the program's own folder. ReadINI must
         ' run before everything below, because the GPU path, CleanHour, the list counts and all
@@ -47,17 +47,17 @@ Partial Public Class Form1
             AddDebug("Found '" & nVIDIA & "'", True)
             GPUStats = True
             MaxGPU = 0
-            reti = 4
+            index = 4
             Do
                 ' Probes from the highest index down (-i 3, then 2, 1, 0), and the first index
                 ' that answers sets the count to that index plus one. For example, with two cards,
                 ' -i 3 and -i 2 report no devices, -i 1 answers, and MaxGPU becomes 2.
-                ret = RunFileResult(nVIDIA, " -i " & (reti - 1), False)
-                If InStr(ret, "No devices were found") = 0 Then
-                    MaxGPU = reti
+                probeOutput = RunFileResult(nVIDIA, " -i " & (index - 1), False)
+                If InStr(probeOutput, "No devices were found") = 0 Then
+                    MaxGPU = index
                 End If
-                reti -= 1
-            Loop Until MaxGPU <> 0 Or reti < 0
+                index -= 1
+            Loop Until MaxGPU <> 0 Or index < 0
         End If
         ' Labels are shown cumulatively, so a count of N shows the first N labels. Only four
         ' labels exist, which matches the four indices probed above.
@@ -79,7 +79,7 @@ Partial Public Class Form1
         ' This only picks the suffix for the CleanHour log line. The hour itself is not converted,
         ' so 14 is logged as "14 PM" and 12 as "12 AM".
         If CleanHour > 12 Then
-            retitext = "PM"
+            amPm = "PM"
         End If
         ' Timer4 starts before the settings dump, so load sampling begins while the log is still
         ' being written.
@@ -114,20 +114,20 @@ Partial Public Class Form1
         AddDebug("TerminateScript        : " + UPdateValues(TerminateScript), True)
         AddDebug("FailedFolder           : " + UPdateValues(FailedFolder), True)
         AddDebug("ErrorFile              : " + UPdateValues(ErrorFile), True)
-        AddDebug("ErrorText              : " + UPdateValues(CheckErrors), True)
+        AddDebug("ErrorText              : " + UPdateValues(ErrorText), True)
         AddDebug("OKText                 : " + UPdateValues(OKText), True)
 
         ' The notify, log-time and special-function lists are indexed from 1 to their count, so
         ' element 0 is never read. Each array must hold at least count + 1 entries.
         If NotifyFileCount > 0 Then
-            For reti = 1 To NotifyFileCount
+            For index = 1 To NotifyFileCount
                 ' Len is under 10 for any realistic index, so every index gets one leading space.
                 ' For example, 3 becomes " 3", which keeps the colons lined up.
-                autoText = reti
+                autoText = index
                 If Len(autoText) < 10 Then
                     autoText = " " & autoText
                 End If
-                AddDebug("NotifyFile " & autoText & "          : " + ShowIfnotBlank(NotifyFile(reti), " "), True)
+                AddDebug("NotifyFile " & autoText & "          : " + ShowIfnotBlank(NotifyFile(index), " "), True)
             Next
         End If
 
@@ -180,28 +180,28 @@ Partial Public Class Form1
         ' index. The three arrays share LogFileTimeCount, so they must be filled to the same
         ' length.
         If LogFileTimeCount > 0 Then
-            For reti = 1 To LogFileTimeCount
-                autoText = reti
+            For index = 1 To LogFileTimeCount
+                autoText = index
                 If Len(autoText) < 10 Then
                     autoText = " " & autoText
                 End If
-                AddDebug("LogFileTime " & autoText & "         : " + ShowIfnotBlank(LogFileTime(reti), " "), True)
-                AddDebug("LogFileTimeStart " & autoText & "    : " + ShowIfnotBlank(LogFileTimeStart(reti), " "), True)
-                AddDebug("LogFileTimeStop  " & autoText & "    : " + ShowIfnotBlank(LogFileTimeStop(reti), " "), True)
+                AddDebug("LogFileTime " & autoText & "         : " + ShowIfnotBlank(LogFileTime(index), " "), True)
+                AddDebug("LogFileTimeStart " & autoText & "    : " + ShowIfnotBlank(LogFileTimeStart(index), " "), True)
+                AddDebug("LogFileTimeStop  " & autoText & "    : " + ShowIfnotBlank(LogFileTimeStop(index), " "), True)
             Next
         End If
 
         ' The three special-function arrays are read in step by index and share specialcount.
         ' Entry n of each list belongs to the same rule.
         If specialcount > 0 Then
-            For reti = 1 To specialcount
-                autoText = reti
+            For index = 1 To specialcount
+                autoText = index
                 If Len(autoText) < 10 Then
                     autoText = " " & autoText
                 End If
-                AddDebug("SpecialFunctions  " & autoText & "   : " + ShowIfnotBlank(specialfunctions(reti), "  (If this file is found, then run the Script."), True)
-                AddDebug("SpecialFunctionsRun " & autoText & " : " + ShowIfnotBlank(specialfunctionsrun(reti), " (Run this Script.) "), True)
-                AddDebug("SpecialFunctionNotify" & autoText & ": " + ShowIfnotBlank(specialfunctionnotify(reti), " (Create This Text File in CheckBuild Folder.)"), True)
+                AddDebug("SpecialFunctions  " & autoText & "   : " + ShowIfnotBlank(specialfunctions(index), "  (If this file is found, then run the Script."), True)
+                AddDebug("SpecialFunctionsRun " & autoText & " : " + ShowIfnotBlank(specialfunctionsrun(index), " (Run this Script.) "), True)
+                AddDebug("SpecialFunctionNotify" & autoText & ": " + ShowIfnotBlank(specialfunctionnotify(index), " (Create This Text File in CheckBuild Folder.)"), True)
             Next
 
         End If
@@ -215,7 +215,7 @@ Partial Public Class Form1
         AddDebug("CleanLogFiles          : " & CleanLogFiles, True)
         AddDebug("CleanDays              : " + ShowIfnotBlank(CleanDays, " (Only Clean LogFiles & Completed Folders, if they are older than this number of Days.)"), True)
         AddDebug("CleanFailed            : " + ShowIfnotBlank(CleanFailed, " (If TRUE, Removes ALL Folders in the Failed Folder)"), True)
-        AddDebug("CleanHour              : " + ShowIfnotBlank(CleanHour, " " & retitext & " (Hour that Clean Up Runs.)"), True)
+        AddDebug("CleanHour              : " + ShowIfnotBlank(CleanHour, " " & amPm & " (Hour that Clean Up Runs.)"), True)
         AddDebug("VirusFile              : " + ShowIfnotBlank(UPdateValues(VirusFile), " (File to Check for 'VirusOK' Text)"), True)
         AddDebug("VirusOK                : " & VirusOK, True)
 

@@ -175,8 +175,7 @@ Partial Public Class Form1
                                             Case "errorfile"
                                                 ErrorFile = strLine
                                             Case "errortext"
-                                                ' The INI key ErrorText sets CheckErrors.
-                                                CheckErrors = strLine
+                                                ErrorText = strLine
                                             Case "oktext"
                                                 OKText = strLine
                                             Case "errorwarningregex"

@@ -11,14 +11,12 @@ Partial Public Class Form1
    ''' </summary>
    Public Function RunFileResult(ByVal FileName As String, ByVal Arguments As String, ByVal anyOutput As Boolean) As Object
       Dim outstring As Object
-      Dim usePS1 As Boolean
-      Dim PS1Store As String
+      Dim CallerArguments As String
       LastScriptCalcTime = 0
       outstring = ""
-      usePS1 = False
       ' Arguments is overwritten with the script path below, so the caller's original arguments
       ' are kept here to append after it.
-      PS1Store = Arguments
+      CallerArguments = Arguments
       If FileName.Length > 4 Then
          If (FileName.Substring(FileName.Length - 4) = ".vbs" Or FileName.Substring(FileName.Length - 4) = ".wsf") And Not InStr(LCase(FileName), "cscript.exe") <> 0 Then
             Arguments = FileName
@@ -28,9 +26,8 @@ Partial Public Class Form1
                FileName = "cscript.exe"
             End If
             If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-               Arguments = "//NoLogo " & """" & Prune(Arguments, """") & """" & " " & PS1Store
+               Arguments = "//NoLogo " & """" & Prune(Arguments, """") & """" & " " & CallerArguments
             End If
-            usePS1 = True
          ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And Not InStr(LCase(FileName), "cmd.exe") <> 0 Then
             Arguments = FileName
             If My.Computer.FileSystem.FileExists(System.Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
@@ -38,11 +35,10 @@ Partial Public Class Form1
             Else
                FileName = "cmd.exe"
             End If
-            usePS1 = True
             ' One pair of surrounding quotes is removed before re-quoting, so "C:\a b.bat" becomes
             ' /C "C:\a b.bat" followed by the caller's arguments.
             Arguments = Prune(Arguments, """")
-            Arguments = "/C " & """" & Arguments & """" & " " & PS1Store
+            Arguments = "/C " & """" & Arguments & """" & " " & CallerArguments
          ElseIf (FileName.Substring(FileName.Length - 4) = ".ps1" Or FileName.Substring(FileName.Length - 5) = ".psm1" Or FileName.Substring(FileName.Length - 5) = ".psd1") And Not InStr(LCase(FileName), "powershell.exe") <> 0 Then
             Arguments = FileName
             If My.Computer.FileSystem.FileExists(System.Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
@@ -52,9 +48,8 @@ Partial Public Class Form1
             Else
                FileName = "powershell.exe"
             End If
-            usePS1 = True
             Arguments = Prune(Arguments, """")
-            Arguments = "-file " & """" & Arguments & """" & " " & PS1Store
+            Arguments = "-file " & """" & Arguments & """" & " " & CallerArguments
          ElseIf Not InStr(LCase(FileName), ".exe") = 0 Then
             Arguments = FileName
             If My.Computer.FileSystem.FileExists(System.Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
@@ -62,9 +57,8 @@ Partial Public Class Form1
             Else
                FileName = "cmd.exe"
             End If
-            usePS1 = False
             Arguments = Prune(Arguments, """")
-            Arguments = "/C " & """" & Arguments & """" & " " & PS1Store
+            Arguments = "/C " & """" & Arguments & """" & " " & CallerArguments
          End If
       End If
       ' Blank arguments become Nothing so no Arg line is logged.

@@ -12,121 +12,121 @@ Imports System.Runtime.InteropServices
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Public Function UPdateValues(ScriptArgs As String)
-        If Len(ScriptArgs) > 0 And InStr(ScriptArgs, "%") > 0 Then
-            ScriptArgs = setargs(ScriptArgs, "%filename%", FileName)
-            ScriptArgs = setargs(ScriptArgs, "%fullfilename%", FullProcessFile)
-            ScriptArgs = setargs(ScriptArgs, "%project%", Project)
-            ScriptArgs = setargs(ScriptArgs, "%projectname%", ProjectName)
+    Public Function UPdateValues(strValue As String)
+        If Len(strValue) > 0 And InStr(strValue, "%") > 0 Then
+            strValue = setargs(strValue, "%filename%", FileName)
+            strValue = setargs(strValue, "%fullfilename%", FullProcessFile)
+            strValue = setargs(strValue, "%project%", Project)
+            strValue = setargs(strValue, "%projectname%", ProjectName)
 
 
-            ScriptArgs = setargs(ScriptArgs, "%pauseprocessingfile%", PauseProcessingFile)
+            strValue = setargs(strValue, "%pauseprocessingfile%", PauseProcessingFile)
 
-            ScriptArgs = setargs(ScriptArgs, "%appdata%", Environment.GetEnvironmentVariable("appdata"))
+            strValue = setargs(strValue, "%appdata%", Environment.GetEnvironmentVariable("appdata"))
 
-            ScriptArgs = setargs(ScriptArgs, "%buildlogfile%", BuildLogFile)
-            ScriptArgs = setargs(ScriptArgs, "%resavelogfile%", ReSaveLogFile)
-            ScriptArgs = setargs(ScriptArgs, "%importlogfile%", ImportLogFile)
-            ScriptArgs = setargs(ScriptArgs, "%lightinglogfile%", LightingLogFile)
+            strValue = setargs(strValue, "%buildlogfile%", BuildLogFile)
+            strValue = setargs(strValue, "%resavelogfile%", ReSaveLogFile)
+            strValue = setargs(strValue, "%importlogfile%", ImportLogFile)
+            strValue = setargs(strValue, "%lightinglogfile%", LightingLogFile)
 
             If Len(BuildFolder) > 0 Then
                 If Mid(BuildFolder, Len(BuildFolder), 1) <> "\" Then BuildFolder = BuildFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%buildfolder%", BuildFolder)
+                strValue = Replace(strValue, "%buildfolder%", BuildFolder)
             End If
 
             If Len(ImportFolder) > 0 Then
                 If Mid(ImportFolder, Len(ImportFolder), 1) <> "\" Then ImportFolder = ImportFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%importfolder%", ImportFolder)
+                strValue = Replace(strValue, "%importfolder%", ImportFolder)
             End If
 
             If Len(CheckFolder) > 0 Then
                 If Mid(CheckFolder, Len(CheckFolder), 1) <> "\" Then CheckFolder = CheckFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%checkfolder%", CheckFolder)
+                strValue = Replace(strValue, "%checkfolder%", CheckFolder)
             End If
 
             If Len(PreCleanFolder) > 0 Then
                 If Mid(PreCleanFolder, Len(PreCleanFolder), 1) <> "\" Then PreCleanFolder = PreCleanFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%precleanfolder%", PreCleanFolder)
+                strValue = Replace(strValue, "%precleanfolder%", PreCleanFolder)
             End If
             If Len(OutJobFolder) > 0 Then
                 If Mid(OutJobFolder, Len(OutJobFolder), 1) <> "\" Then OutJobFolder = OutJobFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%outjobfolder%", OutJobFolder)
+                strValue = Replace(strValue, "%outjobfolder%", OutJobFolder)
             End If
 
 
             If Len(CompletedFolder) > 0 Then
                 If Mid(CompletedFolder, Len(CompletedFolder), 1) <> "\" Then CompletedFolder = CompletedFolder & "\"
-                ScriptArgs = setargs(ScriptArgs, "%completedfolder%", CompletedFolder)
+                strValue = setargs(strValue, "%completedfolder%", CompletedFolder)
             End If
 
             If Len(MoveFolder) > 0 Then
                 If Mid(MoveFolder, Len(MoveFolder), 1) <> "\" Then MoveFolder = MoveFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%movefolder%", MoveFolder)
+                strValue = Replace(strValue, "%movefolder%", MoveFolder)
             End If
 
             If Len(SavedFolder) > 0 Then
                 If Mid(SavedFolder, Len(SavedFolder), 1) <> "\" Then SavedFolder = SavedFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%savedlogfolder%", SavedFolder)
+                strValue = Replace(strValue, "%savedlogfolder%", SavedFolder)
             End If
 
             If Len(MoveToFolder) > 0 Then
                 If Mid(MoveToFolder, Len(MoveToFolder), 1) <> "\" Then MoveToFolder = MoveToFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%movetofolder%", MoveToFolder)
+                strValue = Replace(strValue, "%movetofolder%", MoveToFolder)
             End If
 
             If Len(MoveDataSmithtoFolder) > 0 Then
                 If Mid(MoveDataSmithtoFolder, Len(MoveDataSmithtoFolder), 1) <> "\" Then MoveDataSmithtoFolder = MoveDataSmithtoFolder & "\"
-                ScriptArgs = Replace(ScriptArgs, "%movedatasmithtofolder%", MoveDataSmithtoFolder)
+                strValue = Replace(strValue, "%movedatasmithtofolder%", MoveDataSmithtoFolder)
             End If
 
 
             If Len(MoveToCheck) > 0 Then
                 If Mid(MoveToCheck, Len(MoveToCheck), 1) <> "\" Then MoveToCheck = MoveToCheck & "\"
-                ScriptArgs = Replace(ScriptArgs, "%movetocheck%", MoveToCheck)
+                strValue = Replace(strValue, "%movetocheck%", MoveToCheck)
             End If
 
-            If Len(MoveSuccessCheck) > 0 Then ScriptArgs = Replace(ScriptArgs, "%movesuccesscheck%", MoveSuccessCheck)
+            If Len(MoveSuccessCheck) > 0 Then strValue = Replace(strValue, "%movesuccesscheck%", MoveSuccessCheck)
 
             If Len(OutJobFile) > 0 Then
-                ScriptArgs = Replace(ScriptArgs, "%outjobfile%", OutJobFile)
+                strValue = Replace(strValue, "%outjobfile%", OutJobFile)
             End If
 
 
-            If Len(LogFile) > 0 Then ScriptArgs = Replace(ScriptArgs, "%logfile%", LogFile)
+            If Len(LogFile) > 0 Then strValue = Replace(strValue, "%logfile%", LogFile)
 
 
-            If Len(AppendDailyLog) > 0 Then ScriptArgs = Replace(ScriptArgs, "%appenddailylogfile%", AppendDailyLog)
+            If Len(AppendDailyLog) > 0 Then strValue = Replace(strValue, "%appenddailylogfile%", AppendDailyLog)
 
 
-            If Len(StripFromFolderName) > 0 Then ScriptArgs = Replace(ScriptArgs, "%stripfromfoldername%", StripFromFolderName)
+            If Len(StripFromFolderName) > 0 Then strValue = Replace(strValue, "%stripfromfoldername%", StripFromFolderName)
 
-            If Len(FileFolderName) > 0 Then ScriptArgs = Replace(ScriptArgs, "%filefoldername%", FileFolderName)
-            If Len(UnZippedFolder) > 0 Then ScriptArgs = Replace(ScriptArgs, "%unzippedfolder%", UnZippedFolder)
+            If Len(FileFolderName) > 0 Then strValue = Replace(strValue, "%filefoldername%", FileFolderName)
+            If Len(UnZippedFolder) > 0 Then strValue = Replace(strValue, "%unzippedfolder%", UnZippedFolder)
 
-            If Len(RenameImport) > 0 Then ScriptArgs = Replace(ScriptArgs, "%renameimport%", RenameImport)
-
-
-            If Len(CheckErrors) > 0 Then ScriptArgs = Replace(ScriptArgs, "%errortext%", CheckErrors)
-            If Len(OKText) > 0 Then ScriptArgs = Replace(ScriptArgs, "%oktext%", OKText)
-
-            If Len(ErrorFile) > 0 Then ScriptArgs = Replace(ScriptArgs, "%errorfile%", ErrorFile)
-            If Len(PreRunScript) > 0 Then ScriptArgs = Replace(ScriptArgs, "%prerunscript%", PreRunScript)
-
-            If Len(CleanUpScript) > 0 Then ScriptArgs = Replace(ScriptArgs, "%cleanupscript%", CleanUpScript)
-
-            If Len(TerminateScript) > 0 Then ScriptArgs = Replace(ScriptArgs, "%terminatescript%", TerminateScript)
-
-            If Len(AdditionalFileName) > 0 Then ScriptArgs = Replace(ScriptArgs, "%additionalfilename%", AdditionalFileName)
+            If Len(RenameImport) > 0 Then strValue = Replace(strValue, "%renameimport%", RenameImport)
 
 
-            If Len(MoveFile) > 0 Then ScriptArgs = Replace(ScriptArgs, "%movefile%", MoveFile)
-            If Len(MoveFileCheck) > 0 Then ScriptArgs = Replace(ScriptArgs, "%movefilecheck%", MoveFileCheck)
+            If Len(ErrorText) > 0 Then strValue = Replace(strValue, "%errortext%", ErrorText)
+            If Len(OKText) > 0 Then strValue = Replace(strValue, "%oktext%", OKText)
 
-            If Len(BuildFolderName) > 0 Then ScriptArgs = Replace(ScriptArgs, "%buildfoldername%", BuildFolderName)
+            If Len(ErrorFile) > 0 Then strValue = Replace(strValue, "%errorfile%", ErrorFile)
+            If Len(PreRunScript) > 0 Then strValue = Replace(strValue, "%prerunscript%", PreRunScript)
 
-            If Len(CleanImport) > 0 Then ScriptArgs = Replace(ScriptArgs, "%cleanimport%", CleanImport)
+            If Len(CleanUpScript) > 0 Then strValue = Replace(strValue, "%cleanupscript%", CleanUpScript)
 
-            If Len(ServerName) > 0 Then ScriptArgs = Replace(ScriptArgs, "%servername%", ServerName)
+            If Len(TerminateScript) > 0 Then strValue = Replace(strValue, "%terminatescript%", TerminateScript)
+
+            If Len(AdditionalFileName) > 0 Then strValue = Replace(strValue, "%additionalfilename%", AdditionalFileName)
+
+
+            If Len(MoveFile) > 0 Then strValue = Replace(strValue, "%movefile%", MoveFile)
+            If Len(MoveFileCheck) > 0 Then strValue = Replace(strValue, "%movefilecheck%", MoveFileCheck)
+
+            If Len(BuildFolderName) > 0 Then strValue = Replace(strValue, "%buildfoldername%", BuildFolderName)
+
+            If Len(CleanImport) > 0 Then strValue = Replace(strValue, "%cleanimport%", CleanImport)
+
+            If Len(ServerName) > 0 Then strValue = Replace(strValue, "%servername%", ServerName)
 
             If Len(JobNumberREGEX) > 0 And FoundJobNumber = False Then ' use regex to get a clean job number
                 ' lets see if we have a regular job number with no invalid characters
@@ -193,28 +193,28 @@ Partial Public Class Form1
                 End If
             End If
 
-            ScriptArgs = setargs(ScriptArgs, "%jobnumber%", JobNumber)
-            ScriptArgs = setargs(ScriptArgs, "%design%", Design)
-            ScriptArgs = setargs(ScriptArgs, "%address%", Address)
-            ScriptArgs = setargs(ScriptArgs, "%customer%", Customer)
+            strValue = setargs(strValue, "%jobnumber%", JobNumber)
+            strValue = setargs(strValue, "%design%", Design)
+            strValue = setargs(strValue, "%address%", Address)
+            strValue = setargs(strValue, "%customer%", Customer)
 
-            ScriptArgs = setargs(ScriptArgs, "%dsmith%", dSmith)
+            strValue = setargs(strValue, "%dsmith%", dSmith)
 
-            ScriptArgs = setargs(ScriptArgs, "%username%", Environ("USERNAME"))
-            ScriptArgs = setargs(ScriptArgs, "%userfolder%", Environ("USERFOLDER"))
-            ScriptArgs = setargs(ScriptArgs, "%userprofile%", Environ("USERPROFILE"))
-            ScriptArgs = setargs(ScriptArgs, "%userdomain%", Environ("USERDOMAIN"))
+            strValue = setargs(strValue, "%username%", Environ("USERNAME"))
+            strValue = setargs(strValue, "%userfolder%", Environ("USERFOLDER"))
+            strValue = setargs(strValue, "%userprofile%", Environ("USERPROFILE"))
+            strValue = setargs(strValue, "%userdomain%", Environ("USERDOMAIN"))
 
 
-            ScriptArgs = setargs(ScriptArgs, "%programfilesx86%", Environ("ProgramFiles(x86)"))
-            ScriptArgs = setargs(ScriptArgs, "%programfiles%", Environ("ProgramFiles"))
+            strValue = setargs(strValue, "%programfilesx86%", Environ("ProgramFiles(x86)"))
+            strValue = setargs(strValue, "%programfiles%", Environ("ProgramFiles"))
 
-            ScriptArgs = setargs(ScriptArgs, "%killscript%", KillSCRIPT)
+            strValue = setargs(strValue, "%killscript%", KillSCRIPT)
 
-            ScriptArgs = setargs(ScriptArgs, "%virusfile%", VirusFile)
+            strValue = setargs(strValue, "%virusfile%", VirusFile)
 
         End If
-        Return ScriptArgs
+        Return strValue
     End Function
 
     Public Function setargs(ByVal strarg As String, ByVal strName As String, ByVal strvalue As String)
@@ -244,8 +244,7 @@ Partial Public Class Form1
     Public Sub RunApp(FileName As String, Arguments As String, anyOutput As Boolean)
 
         LastScriptCalcTime = 0
-        Dim p As Boolean = False
-        Dim limit As String = Arguments
+        Dim CallerArguments As String = Arguments
         If FileName.Length > 4 Then
 
             If (FileName.Substring(FileName.Length - 4) = ".vbs" Or FileName.Substring(FileName.Length - 4) = ".wsf") And InStr(LCase(FileName), "cscript.exe") = 0 Then
@@ -256,10 +255,8 @@ Partial Public Class Form1
                     FileName = "cscript.exe "
                 End If
                 If InStr(LCase(Arguments), "//NoLogo") = 0 Then
-                    Arguments = "//NoLogo " & Chr(34) & Prune(Arguments, Chr(34)) & Chr(34) & " " & limit
+                    Arguments = "//NoLogo " & Chr(34) & Prune(Arguments, Chr(34)) & Chr(34) & " " & CallerArguments
                 End If
-
-                p = True
             ElseIf (FileName.Substring(FileName.Length - 4) = ".bat" Or FileName.Substring(FileName.Length - 4) = ".cmd") And InStr(LCase(FileName), "cmd.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\cmd.exe") Then
@@ -267,9 +264,8 @@ Partial Public Class Form1
                 Else
                     FileName = "cmd.exe"
                 End If
-                p = True
                 Arguments = Prune(Arguments, Chr(34))
-                Arguments = "/C " & Chr(34) & Arguments & Chr(34) & " " & limit
+                Arguments = "/C " & Chr(34) & Arguments & Chr(34) & " " & CallerArguments
             ElseIf (FileName.Substring(FileName.Length - 4) = ".ps1" Or FileName.Substring(FileName.Length - 5) = ".psm1" Or FileName.Substring(FileName.Length - 5) = ".psd1") And InStr(LCase(FileName), "powershell.exe") = 0 Then
                 Arguments = FileName
                 If My.Computer.FileSystem.FileExists(Environment.GetEnvironmentVariable("windir") & "\system32\WindowsPowerShell\v1.0\powershell.exe") Then
@@ -279,9 +275,8 @@ Partial Public Class Form1
                 Else
                     FileName = "powershell.exe"
                 End If
-                p = True
                 Arguments = Prune(Arguments, Chr(34))
-                Arguments = "-file " & Chr(34) & Arguments & Chr(34) & " " & limit
+                Arguments = "-file " & Chr(34) & Arguments & Chr(34) & " " & CallerArguments
 
 
             End If

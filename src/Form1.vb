@@ -45,7 +45,7 @@ Partial Public Class Form1
     ''' Created with no category, counter or instance set; these must be assigned before a value is
     ''' read.
     ''' </summary>
-    Private myCounter As New System.Diagnostics.PerformanceCounter()
+    Private cpuCounter As New System.Diagnostics.PerformanceCounter()
 
     ''' <summary>
     ''' Read once when the form is created; a later rename of the machine is not picked up.
@@ -64,7 +64,7 @@ Partial Public Class Form1
     Dim RunScript As String = ""
     Dim CompletedFolder As String = ""
     Dim PreCleanFolder As String = ""
-    Dim CheckErrors As String = ""
+    Dim ErrorText As String = ""
     Dim ScriptArgs As String = ""
     Dim MoveFile As String = ""
     Dim MoveFileCheck As String = ""
