@@ -114,7 +114,6 @@ Partial Public Class Form1
         Dim strResults As String
         Dim strSearch As String
         Dim lngStart As Integer
-        Dim lngEnd As Integer
         Dim strTmp As String
 
         strResults = ""
@@ -157,9 +156,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function CPUUsage() As Single
-        Dim theCpuUsage As Single
-        theCpuUsage = cpuCounter.NextValue()
-        Return theCpuUsage
+        Return cpuCounter.NextValue()
     End Function
 
 
@@ -382,7 +379,6 @@ Partial Public Class Form1
     Function GetDirectorySize(path As String, ExcludeExtension As String, Optional recurse As Boolean = False) As Long
         path = Prune(path, Chr(34))
         Dim size As Long = 0
-        Dim sourceName As String = path.Split(New Char() {"\"c}).Last
         Dim files As String() = IO.Directory.GetFiles(path)
 
         Parallel.For(0, files.Length, Sub(index As Integer)
@@ -398,9 +394,6 @@ Partial Public Class Form1
             Dim dirsize As Long = 0
             Parallel.For(0, dirs.Length, Sub(index As Integer)
                                              Dim dirsize2 = GetDirectorySize(dirs(index), ExcludeExtension, True)
-                                             Dim di As New IO.DirectoryInfo(dirs(index))
-                                             Dim m2 = di.CreationTime
-                                             Dim m = Math.Truncate((DateTime.Now - m2).TotalDays)
                                              Interlocked.Add(dirsize, dirsize2)
                                          End Sub)
             Interlocked.Add(size, dirsize)
@@ -612,9 +605,7 @@ Partial Public Class Form1
     End Function
 
     Function GetMD5Hash(ByVal strfilename As String) As String
-        Dim strHash As String
-        strHash = CreateMD5Sum(strfilename)
-        GetMD5Hash = strHash
+        GetMD5Hash = CreateMD5Sum(strfilename)
     End Function
 
     Function CreateMD5Sum(ByVal filename As String) As String

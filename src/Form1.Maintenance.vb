@@ -7,7 +7,7 @@ Partial Public Class Form1
 
 	Public Function CheckForAssets(aDirname As Object) As String
 		CheckForAssets = ""
-		dsmithFile = Replace(CStr(aDirname), "_Assets", "") & DataSmithFileExtension
+		dsmithFile = Replace(aDirname, "_Assets", "") & DataSmithFileExtension
 		Dim hashValue As String = ""
 		Dim subFolder As String = ""
 		Dim nestedFolder As String = ""
@@ -29,15 +29,15 @@ Partial Public Class Form1
 				' Files are listed under aDirname plus assetFolder, one level below the paths
 				' probed above.
 				files = Directory.GetFiles(UPdateValues(CheckFolder) + aDirname + "\" + assetFolder, "*" & DataSmithAssetFileExtension)
-				filecount = CInt(files.length)
+				filecount = files.length
 				' The hash is only made when the asset count exceeds MaxFileCount and no error has
 				' occurred, otherwise an empty string is returned.
 				If filecount > MaxFileCount And Err.Number = 0 Then
-					hashValue = CreateDirectoryMd5(CStr(UPdateValues(CheckFolder) + aDirname + "\" + assetFolder))
-					AddDebug(CStr(" INFO - '" + UPdateValues(CheckFolder) + aDirname + "\" + assetFolder + "' HashValue = '" + hashValue + "'"), True)
+					hashValue = CreateDirectoryMd5(UPdateValues(CheckFolder) + aDirname + "\" + assetFolder)
+					AddDebug(" INFO - '" + UPdateValues(CheckFolder) + aDirname + "\" + assetFolder + "' HashValue = '" + hashValue + "'", True)
 				End If
 				If Err.Number <> 0 Then
-					AddDebug(" INFO - " & CStr(Err.Number) & " Error : " & Err.Description, True)
+					AddDebug(" INFO - " & Err.Number & " Error : " & Err.Description, True)
 				End If
 			End If
 		End If
@@ -92,8 +92,8 @@ Partial Public Class Form1
 						' resets it.
 						If GetSeconds(proc.StartTime) > MaxProcessTime And Not PrevKillFailed Then
 							processId = CStr(proc.Id)
-							AddDebug("KILLING Process " & proc.ProcessName & " " & processId & " Forced (" & CStr(MaxProcessTime) & ") Secs", True)
-							RunFileResult(CStr(UPdateValues(KillSCRIPT)), processId, True)
+							AddDebug("KILLING Process " & proc.ProcessName & " " & processId & " Forced (" & MaxProcessTime & ") Secs", True)
+							RunFileResult(UPdateValues(KillSCRIPT), processId, True)
 							Application.DoEvents()
 							' Exit is judged right after the kill script call and one DoEvents,
 							' with no further wait.
@@ -124,11 +124,11 @@ Partial Public Class Form1
 		' hour re-arms it for the next day.
 		If currentHour = CleanHour Then
 			If Not CleanLastRun Then
-				AddDebug("Removing OLD Log Files and Folders. " & CStr(CleanHour) & " " & amPm, True)
+				AddDebug("Removing OLD Log Files and Folders. " & CleanHour & " " & amPm, True)
 				If CleanCompletedFolders And CleanDays > 0 And Len(UPdateValues(OutJobFolder)) > 0 Then
 					removedFolders = 0
-					If My.Computer.FileSystem.DirectoryExists(CStr(UPdateValues(OutJobFolder))) Then
-						For Each folder As String In My.Computer.FileSystem.GetDirectories(CStr(UPdateValues(OutJobFolder)))
+					If My.Computer.FileSystem.DirectoryExists(UPdateValues(OutJobFolder)) Then
+						For Each folder As String In My.Computer.FileSystem.GetDirectories(UPdateValues(OutJobFolder))
 							created = Directory.GetCreationTime(folder)
 							' DateDiff "d" counts midnights crossed, so with CleanDays 7 a folder
 							' created eight calendar days earlier is removed, whatever its hour.
@@ -137,30 +137,30 @@ Partial Public Class Form1
 								removedFolders += 1
 							End If
 						Next
-						If removedFolders > 0 Then AddDebug(CStr(" REMOVE OLD FOLDERS - Removed " + CStr(removedFolders) + " Old Folders in '" + UPdateValues(OutJobFolder) + "'"), True)
+						If removedFolders > 0 Then AddDebug(" REMOVE OLD FOLDERS - Removed " + CStr(removedFolders) + " Old Folders in '" + UPdateValues(OutJobFolder) + "'", True)
 					End If
 				End If
 				If CleanFailed And Len(UPdateValues(FailedFolder)) > 0 Then
-					If My.Computer.FileSystem.DirectoryExists(CStr(UPdateValues(FailedFolder))) Then
+					If My.Computer.FileSystem.DirectoryExists(UPdateValues(FailedFolder)) Then
 						removedFolders = 0
 						' Every subfolder of FailedFolder is removed, regardless of age.
-						For Each folder As String In My.Computer.FileSystem.GetDirectories(CStr(UPdateValues(FailedFolder)))
+						For Each folder As String In My.Computer.FileSystem.GetDirectories(UPdateValues(FailedFolder))
 							DeleteDirectory(folder)
 							removedFolders += 1
 						Next
-						If removedFolders > 0 Then AddDebug(CStr(" REMOVE FAILED - Removed " + CStr(removedFolders) + " Folders in '" + UPdateValues(FailedFolder) + "'"), True)
+						If removedFolders > 0 Then AddDebug(" REMOVE FAILED - Removed " + CStr(removedFolders) + " Folders in '" + UPdateValues(FailedFolder) + "'", True)
 					End If
 				End If
 				If CleanLogFiles And CleanDays > 0 Then
-					If Len(UPdateValues(SavedFolder)) > 0 And My.Computer.FileSystem.DirectoryExists(CStr(UPdateValues(SavedFolder))) Then
-						For Each logFile As String In My.Computer.FileSystem.GetFiles(CStr(UPdateValues(SavedFolder)), FileIO.SearchOption.SearchTopLevelOnly, "*.log")
+					If Len(UPdateValues(SavedFolder)) > 0 And My.Computer.FileSystem.DirectoryExists(UPdateValues(SavedFolder)) Then
+						For Each logFile As String In My.Computer.FileSystem.GetFiles(UPdateValues(SavedFolder), FileIO.SearchOption.SearchTopLevelOnly, "*.log")
 							created = File.GetCreationTime(logFile)
 							If DateDiff("d", created, today) > CleanDays Then
 								DeleteFile(logFile)
 								removedFiles += 1
 							End If
 						Next
-						If removedFiles > 0 Then AddDebug(CStr(" REMOVE OLD FILES - Removed " + CStr(removedFiles) + " Old Files in '" + UPdateValues(SavedFolder) + "'"), True)
+						If removedFiles > 0 Then AddDebug(" REMOVE OLD FILES - Removed " + CStr(removedFiles) + " Old Files in '" + UPdateValues(SavedFolder) + "'", True)
 					End If
 				End If
 				CleanLastRun = True
@@ -179,7 +179,6 @@ Partial Public Class Form1
 	End Function
 
 	Public Function CheckLogFiles() As Object
-		Dim result As Object = Nothing
 		Dim index As Integer = 0
 		Dim content As String
 		Dim startTime As DateTime = Now
@@ -187,9 +186,9 @@ Partial Public Class Form1
 		Dim found As String
 		Dim pattern As Regex = Nothing
 		If LogFileTimeCount > 0 Then
-			For index = 1 To CInt(LogFileTimeCount)
+			For index = 1 To LogFileTimeCount
 				If My.Computer.FileSystem.FileExists(LogFileTime(index)) Then
-					content = CStr(ReadFile(LogFileTime(index)))
+					content = ReadFile(LogFileTime(index))
 					' LogFileTimeStart and LogFileTimeStop are patterns; their first matches in the
 					' log are its start and stop times.
 					If Len(LogFileTimeStart(index)) > 0 Then
@@ -211,7 +210,7 @@ Partial Public Class Form1
 				End If
 			Next
 		End If
-		Return result
+		Return Nothing
 	End Function
 
 	'Form 覆寫 Dispose 以清除元件清單。

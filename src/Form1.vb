@@ -305,10 +305,7 @@ Partial Public Class Form1
         ' WaitForExit blocks, so it runs on a thread-pool thread to keep the UI thread free.
         ' Timeout is in milliseconds and -1 waits forever. False means the process was still
         ' running at the timeout; the process is not killed here.
-        Return Task.Run(Function()
-                            Dim waitResult = process.WaitForExit(timeout)
-                            Return waitResult
-                        End Function)
+        Return Task.Run(Function() process.WaitForExit(timeout))
 
 
     End Function
