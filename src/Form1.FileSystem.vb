@@ -71,7 +71,7 @@ Partial Public Class Form1
                     If Not My.Computer.FileSystem.FileExists(NewPath + "\" + strMarker) Then
                         If CurrentTxtFile <> NewPath + "\" + strMarker Then
                             ' Each attempt waits 300 ms, and 2000 ms more after a failure. With
-                            ' MaxRetry = 5, a rename that never succeeds blocks for about 11.5 s,
+                            ' MaxRetry = 3, a rename that never succeeds blocks for about 6.9 s,
                             ' while DoEvents keeps the form painting.
                             Do
                                 Err.Clear()

@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>Jobs 2 to 4: a folder drop, a zip drop and failed drops, through Form1's own passes.</summary>
+''' <summary>A folder drop, a zip drop and failed drops, through Form1's own passes.</summary>
 Public Class JobTests
 
     Private Shared Function BuildIni(build As String, ParamArray extra() As String) As String()

@@ -1,4 +1,4 @@
-''' <summary>Jobs 7 to 11: log checks, special functions, pause, settings reload and low disk space.</summary>
+''' <summary>Log checks, special functions, pause, settings reload and low disk space.</summary>
 Public Class PassTests
 
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 
-''' <summary>Jobs 12 to 14 and the GPU readings, through the stand-ins in stubs/ and a served SMTP server.</summary>
+''' <summary>Shortcuts, mail, the GPU readings and scripts run through cmd.exe and cscript, through the stand-ins in stubs/ and a served SMTP server.</summary>
 Public Class StandInTests
 
     <Fact>

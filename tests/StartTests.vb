@@ -1,6 +1,6 @@
 Public Class StartTests
 
-    ''' <summary>Job 1: the form reads the INI, dumps the settings, listens and runs Timer1.</summary>
+    ''' <summary>The form reads the INI, dumps the settings, listens and runs Timer1.</summary>
     <Fact>
     Public Sub StartReadsTheIniLogsTheSettingsAndListens()
         Using rig As New Rig()

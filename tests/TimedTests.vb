@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Jobs 7 (log timing) and 15 to 20: timing, clean-up, kill, CPU reading, status text, close and drag.</summary>
+''' <summary>Log timing, job timing, clean-up, kill, CPU reading, status text, close and drag.</summary>
 Public Class TimedTests
 
     <Fact>
@@ -127,7 +127,7 @@ Public Class TimedTests
                                              search.WaitForExit()
                                              Return label IsNot Nothing
                                          End Function, 15))
-                ' Job 20: a press on the bar itself, away from its labels, starts the window drag.
+                ' A press on the bar itself, away from its labels, starts the window drag.
                 Process.Start("xdotool", "mousemove --window " & label & " 296 13 mousedown 1 mousemove_relative 30 10 mouseup 1").WaitForExit()
                 Assert.False(program.WaitForExit(3000))
                 Process.Start("xdotool", "mousemove --window " & label & " 549 10 click 1").WaitForExit()

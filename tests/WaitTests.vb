@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 and 6: builds that start RunScript and wait for WaitForFile.</summary>
+''' <summary>Builds that start RunScript and wait for WaitForFile.</summary>
 Public Class WaitTests
 
     Private Shared Function WaitIni(rig As Rig, run As String, minutes As Integer, ParamArray extra() As String) As String()
