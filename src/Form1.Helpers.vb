@@ -478,13 +478,10 @@ Partial Public Class Form1
         lngtmp = 0
         Dim strDir As String
         strDir = ""
-        Dim strFileName As String
-        strFileName = ""
         On Error Resume Next
         Application.DoEvents()
         strDir = System.IO.Path.GetDirectoryName(existingFile)
         If Mid(strDir, Len(strDir), 1) <> "\" Then strDir = strDir & "\"
-        strFileName = System.IO.Path.GetFileName(existingFile)
         If My.Computer.FileSystem.FileExists(existingFile) = True Then
             If My.Computer.FileSystem.FileExists(strDir & newFile) = False Then
                 Do

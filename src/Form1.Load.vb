@@ -6,13 +6,6 @@ Imports System.Net.Mail
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region "-- Public Variables -- "
-
-#End Region
-
-#Region " -- New Variables -- "
-#End Region
-
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         roundCorners(Me)
         ToolTip1.SetToolTip(Button1, "Close")

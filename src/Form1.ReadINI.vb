@@ -19,17 +19,17 @@ Partial Public Class Form1
             Dim strFileData As String = System.IO.File.ReadAllText(strFileName)
             IniHashValue = GetMD5Hash(strFileName)
             Dim line As String
-            Dim strMainHeading As String = ""
+            Dim strKey As String = ""
             Dim strLine As String = ""
-            Dim strHEading As String = ""
-            Dim result() As String
-            Dim result2() As String
+            Dim strSection As String = ""
+            Dim fileLines() As String
+            Dim keyValue() As String
 
             ' An empty file leaves every setting as it was.
             If Len(strFileData) > 0 Then
                 ' Lines are split on CR+LF only.
-                result = Split(strFileData, vbCrLf)
-                For Each line In result
+                fileLines = Split(strFileData, vbCrLf)
+                For Each line In fileLines
                     ' A heading needs a trimmed length of at least 3, so "[]" is never treated as
                     ' a section. Leading and trailing spaces around the brackets are allowed.
                     If Len(Trim(line)) > 2 Then
@@ -37,30 +37,30 @@ Partial Public Class Form1
                             ' The section stays in force until the next heading. Keys placed
                             ' before any heading fall under an empty section name, match nothing
                             ' and are ignored.
-                            strHEading = Mid(Trim(line), 2, Len(Trim(line)) - 2)
+                            strSection = Mid(Trim(line), 2, Len(Trim(line)) - 2)
                         End If
                     End If
                     ' Heading lines also reach this point, but they contain no equals sign, so the
                     ' split yields one part and they are skipped.
                     If Len(line) > 2 Then
-                        result2 = line.Split("=")
+                        keyValue = line.Split("=")
                         ' Only lines with exactly one equals sign are used. A value that itself
                         ' contains "=" gives three or more parts, so a line such as Args=a=b is
                         ' ignored entirely.
-                        If result2.Length = 2 Then
+                        If keyValue.Length = 2 Then
                             ' The key is not trimmed, so "CheckFolder = x" gives the key
                             ' "checkfolder " with a trailing space, which matches no case and is
                             ' ignored. Keys must be written flush against the equals sign.
-                            strMainHeading = result2(0)
-                            strLine = Prune(result2(1), Chr(34))
+                            strKey = keyValue(0)
+                            strLine = Prune(keyValue(1), Chr(34))
                             ' An empty key or an empty value is skipped, so a blank entry never
                             ' clears a setting made earlier in the file.
-                            If Len(strMainHeading) > 0 And Len(strLine) > 0 Then
+                            If Len(strKey) > 0 And Len(strLine) > 0 Then
                                 ' Section and key names are compared in lower case, so [Folders]
                                 ' and CHECKFOLDER both match.
-                                Select Case LCase(strHEading)
+                                Select Case LCase(strSection)
                                     Case "folders"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "checkfolder"
                                                 Me.CheckFolder = strLine
                                             Case "buildfolder"
@@ -77,7 +77,7 @@ Partial Public Class Form1
                                                 FailedFolder = strLine
                                         End Select
                                     Case "scripts"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "runscript"
                                                 RunScript = strLine
                                             Case "args"
@@ -111,7 +111,7 @@ Partial Public Class Form1
                                                 specialfunctionnotify(specialcount) = strLine
                                         End Select
                                     Case "start"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "scriptwaitmins"
                                                 ScriptWaitMins = strLine
                                                 ' The string is converted on assignment, then capped
@@ -171,7 +171,7 @@ Partial Public Class Form1
                                                 nVIDIA = strLine
                                         End Select
                                     Case "errors"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "errorfile"
                                                 ErrorFile = strLine
                                             Case "errortext"
@@ -201,7 +201,7 @@ Partial Public Class Form1
                                                 End If
                                         End Select
                                     Case "complete"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "savecompleted"
                                                 ' Only true/yes and false/no are recognised, in any
                                                 ' letter case. Any other text leaves the flag at its
@@ -232,7 +232,7 @@ Partial Public Class Form1
                                                 VirusOK = strLine
                                         End Select
                                     Case "logs"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "logfile"
                                                 LogFile = strLine
                                             Case "importlogfile"
@@ -274,7 +274,7 @@ Partial Public Class Form1
                                                 LogFileTimeStop(LogFileTimeCount) = strLine
                                         End Select
                                     Case "check"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "notifyimportfile"
                                                 NotifyImportFile = strLine
                                             Case "notifybuildfile"
@@ -296,7 +296,7 @@ Partial Public Class Form1
                                                 MinSpace = strLine
                                         End Select
                                     Case "email"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "emailserver"
                                                 EmailServer = strLine
                                             Case "emailfrom"
@@ -318,7 +318,7 @@ Partial Public Class Form1
                                                 End If
                                         End Select
                                     Case "extra"
-                                        Select Case LCase(strMainHeading)
+                                        Select Case LCase(strKey)
                                             Case "killprocess"
                                                 KillProcess = strLine
                                             Case "maxprocesstime"

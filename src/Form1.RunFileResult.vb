@@ -78,7 +78,6 @@ Partial Public Class Form1
       Dim dtCheckStart As Date
       dtCheckStart = DateTime.Now
       Dim dtCheckEnd As Date
-      Dim oneCheckProcess As New Process()
       Dim error_output As String
       Dim standard_output As String
       error_output = ""
