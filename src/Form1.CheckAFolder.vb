@@ -74,16 +74,14 @@ Partial Public Class Form1
             ' The _COMPLETED and _FAILED folders are never treated as jobs.
             If DirName <> "_COMPLETED" And DirName <> "_FAILED" Then
                 ' An empty hash means no assets were found, and the folder is left alone.
-                ' FolderHash is a form-level field and keeps the hash of the last folder this loop
-                ' checked.
                 FolderHash = CheckForAssets(DirName)
                 If Len(FolderHash) > 0 Then
                     If My.Computer.FileSystem.FileExists(UPdateValues(CheckFolder) + DirName + ".dir") = False Then
                         CheckFileName = UPdateValues(CheckFolder) + DirName + ".dir"
                         ' The marker holds the folder hash. Exit For limits a pass to one new
-                        ' marker, and the emptied FolderHash leaves every marker for a later pass.
+                        ' marker, and NewFileName keeps its name so it waits for a later pass.
                         CreateNewTextFile(CheckFileName, FolderHash)
-                        FolderHash = ""
+                        NewFileName = DirName + ".dir"
                         Exit For
                     End If
                 End If
@@ -124,9 +122,9 @@ Partial Public Class Form1
                     DirName = Replace(DirName, ".dir", "") ' work out the folder name for the CheckFolder.
                     DirName = System.IO.Path.GetFileName(DirName)
                     Application.DoEvents()
-                    ' With an empty FolderHash, FileReady stays False and the marker is kept for a
-                    ' later pass.
-                    If Len(FolderHash) > 0 Then
+                    ' A marker written in this pass keeps FileReady False and waits for a later
+                    ' pass.
+                    If aFileNAme <> NewFileName Then
                         ' The folder's current hash is compared with the one written into the
                         ' marker on an earlier pass. On a mismatch the marker is deleted, so a
                         ' later scan re-marks the folder with its current hash, and the job only

@@ -17,6 +17,12 @@ Public Class JobTests
                                   "[complete]", "MoveFolder=" & rig.Folder("Package"), "MoveToFolder=" & rig.Folder("Delivered")))
             rig.DropFolder("Job_12345_House")
             rig.DropFolder("Job_777_Barn")
+            ' A drop with no assets, listed after the jobs, must hold neither of them.
+            Dim empty = 0
+            Do
+                empty += 1
+                rig.DropFolder("Job_88_Empty" & empty, 0)
+            Loop Until Path.GetFileName(Directory.GetDirectories(rig.PathOf("Check")).Last()).StartsWith("Job_88_Empty")
             rig.Start()
             Assert.True(rig.RunUntil(Function() Split(rig.ReadText("Daily.log"), vbLf).Length > 2, 90), rig.Log)
 
@@ -31,7 +37,7 @@ Public Class JobTests
             Assert.Contains("JobNumber       : " & last, rig.ReadText("Delivered/Customer.txt"))
             Assert.True(Directory.Exists(rig.PathOf("Out/Job_12345_House_Assets")))
             Assert.True(Directory.Exists(rig.PathOf("Out/Job_777_Barn_Assets")))
-            Assert.Empty(Directory.GetFileSystemEntries(rig.PathOf("Check")))
+            Assert.All(Directory.GetFileSystemEntries(rig.PathOf("Check")), Sub(entry) Assert.StartsWith("Job_88_Empty", Path.GetFileName(entry)))
         End Using
     End Sub
 
